@@ -38,4 +38,13 @@ Namespace My
             End Get
         End Property
     End Class
+
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute()> _
+    Friend Module MySettingsProperty
+        Friend ReadOnly Property Settings() As Global.QMNetworkCtrl.My.MySettings
+            Get
+                Return Global.QMNetworkCtrl.My.MySettings.Default
+            End Get
+        End Property
+    End Module
 End Namespace
