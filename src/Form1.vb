@@ -83,7 +83,10 @@ Public Class Form1
 	(ByVal dwDesiredAccess As Integer, ByVal bInheritHandle As Integer, _
 	ByVal dwProcessId As Integer) As Integer
 	Declare Function OpenSCManager Lib "advapi32.dll" Alias "OpenSCManagerW" _
-	(ByVal lpMachineName As String, ByVal lpDatabaseName As String, _
+	(<System.Runtime.InteropServices.MarshalAs( _
+	System.Runtime.InteropServices.UnmanagedType.LPWStr)> ByVal lpMachineName As String, _
+	<System.Runtime.InteropServices.MarshalAs( _
+	System.Runtime.InteropServices.UnmanagedType.LPWStr)> ByVal lpDatabaseName As String, _
 	ByVal dwDesiredAccess As Integer) As Integer
 	Declare Function OpenService Lib "advapi32.dll" Alias "OpenServiceA" _
 	(ByVal hSCManager As Integer, ByVal lpServiceName As String, _
