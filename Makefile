@@ -1,6 +1,7 @@
 # Builds the stand-ins of stubs/, runs the tests or starts the program, all under Mono.
 BIN = src/bin/Debug/net48
-XUNIT = $(HOME)/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
+NUGET_PACKAGES ?= $(HOME)/.nuget/packages
+XUNIT = $(NUGET_PACKAGES)/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
 export MONO_IOMAP = all
 export LD_LIBRARY_PATH := $(CURDIR)/stubs
 export STUB_SERVICES = $(CURDIR)/stubs/services
