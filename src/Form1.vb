@@ -82,6 +82,7 @@ Public Class Form1
 	Declare Function OpenProcess Lib "kernel32.dll" _
 	(ByVal dwDesiredAccess As Integer, ByVal bInheritHandle As Integer, _
 	ByVal dwProcessId As Integer) As Integer
+	' The names are wide strings, as OpenSCManagerW takes them; Nothing passes as a null pointer.
 	Declare Function OpenSCManager Lib "advapi32.dll" Alias "OpenSCManagerW" _
 	(<System.Runtime.InteropServices.MarshalAs( _
 	System.Runtime.InteropServices.UnmanagedType.LPWStr)> ByVal lpMachineName As String, _

@@ -76,7 +76,8 @@ static void fill_status(struct service *s, SERVICE_STATUS *st)
 	st->dwControlsAccepted = running && !s->stopping; /* SERVICE_ACCEPT_STOP */
 }
 
-int OpenSCManagerW(const char *lpMachineName, const char *lpDatabaseName, int dwDesiredAccess)
+int OpenSCManagerW(const unsigned short *lpMachineName, const unsigned short *lpDatabaseName,
+		   int dwDesiredAccess)
 {
 	return 1;
 }
