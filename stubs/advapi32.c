@@ -18,7 +18,10 @@ typedef struct {
 	    dwServiceSpecificExitCode, dwCheckPoint, dwWaitHint;
 } SERVICE_STATUS;
 
-int SetLastError(int code); /* kernel32 */
+/* kernel32 */
+int SetLastError(int code);
+int OpenProcess(int dwDesiredAccess, int bInheritHandle, int dwProcessId);
+int CloseHandle(int hObject);
 
 /* Handle 1 is the service control manager; a service's handle is its index here, plus 2. */
 #define MAX_SERVICES 16
@@ -35,10 +38,10 @@ static struct service *service_of(int h)
 /* The live process that runs PATH, as its program or as the script of its interpreter. */
 static int service_pid(const char *path)
 {
-	char file[64], buf[PATH_MAX * 2], state;
+	char file[64], buf[PATH_MAX * 2];
 	struct dirent *d;
 	DIR *dir = opendir("/proc");
-	int pid, found = 0;
+	int pid, h, found = 0;
 	size_t n;
 	FILE *f;
 
@@ -53,11 +56,10 @@ static int service_pid(const char *path)
 		buf[n] = 0;
 		if (strcmp(buf, path) && (strlen(buf) + 1 >= n || strcmp(buf + strlen(buf) + 1, path)))
 			continue;
-		snprintf(file, sizeof file, "/proc/%d/stat", pid);
-		if ((f = fopen(file, "r"))) {
-			if (fscanf(f, "%*d (%*[^)]) %c", &state) == 1 && state != 'Z')
-				found = pid;
-			fclose(f);
+		/* OpenProcess opens a live process only, not a zombie. */
+		if ((h = OpenProcess(0, 0, pid))) {
+			CloseHandle(h);
+			found = pid;
 		}
 	}
 	if (dir)
