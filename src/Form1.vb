@@ -66,6 +66,11 @@ Public Class Form1
 	''' Both handles stay 0 on Windows 9x/ME, where only the process path is used.
 	''' </summary>
 	Dim hSCM As Integer = 0, hSVC As Integer = 0
+	''' <summary>
+	''' Set when the constructor cannot go on. Closing a form that has no handle yet disposes it,
+	''' so the form closes as soon as it loads instead.
+	''' </summary>
+	Dim CloseOnLoad As Boolean = False
 
 	Declare Function CloseHandle Lib "kernel32.dll" (ByVal hObject As Integer) _
 	As Integer
@@ -163,7 +168,7 @@ Public Class Form1
 
 		'Read the QM config file. Should contain the ports used.
 		If Not ReadConfig() Then
-			Close()
+			CloseOnLoad = True
 			Exit Sub
 		End If
 		NT = is_NT()
@@ -184,14 +189,14 @@ Public Class Form1
 			If hSCM = 0 Then
 				MsgBox("Cannot open Service Control Manager. Error = " _
 				& CStr(Err().LastDllError))
-				Close()
+				CloseOnLoad = True
 				Exit Sub
 			End If
 			hSVC = OpenService(hSCM, "QMSvc", SERVICE_ALL_ACCESS)
 			If hSVC = 0 Then
 				MsgBox("OpenService failed. Error = " & _
 				CStr(Err().LastDllError))
-				Close()
+				CloseOnLoad = True
 				Exit Sub
 			End If
 		Else
@@ -357,6 +362,11 @@ ErrClose:
 	Private Sub cmdClose_Click(ByVal sender As System.Object, _
 	ByVal e As System.EventArgs) Handles cmdClose.Click
 		Me.Close()
+	End Sub
+
+	Private Sub Form1_Load(ByVal sender As System.Object, _
+	ByVal e As System.EventArgs) Handles MyBase.Load
+		If CloseOnLoad Then Close()
 	End Sub
 
 	Private Sub QueryStatus()

@@ -40,6 +40,7 @@ Public Class Form1Tests
     <Fact>
     Public Sub ConfigThatIsRejectedClosesTheForm()
         Using F As Form1 = NewForm("[QMSRVR]" & vbLf & "PORT=x42" & vbLf)
+            F.Show()
             Assert.True(F.IsDisposed)
         End Using
     End Sub
