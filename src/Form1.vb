@@ -80,7 +80,7 @@ Public Class Form1
 	 As Integer, ByVal dwControl As Integer, ByRef lpServiceStatus As _
 	SERVICE_STATUS) As Integer
 	Declare Function CreateToolhelp32Snapshot Lib "kernel32.dll" _
-	(ByVal dwFlags As Integer, ByVal th32ProcessID As Long) As Integer
+	(ByVal dwFlags As Integer, ByVal th32ProcessID As Integer) As Integer
 	Declare Function GetLastError Lib "kernel32.dll" () As Integer
 	Declare Function GetVersionEx Lib "kernel32" Alias _
 	"GetVersionExA" (ByRef lpVersionInformation As OSVERSIONINFO) As Integer
