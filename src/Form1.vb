@@ -369,6 +369,12 @@ ErrClose:
 		If CloseOnLoad Then Close()
 	End Sub
 
+	Private Sub Form1_FormClosed(ByVal sender As System.Object, _
+	ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles MyBase.FormClosed
+		If hSVC <> 0 Then CloseServiceHandle(hSVC)
+		If hSCM <> 0 Then CloseServiceHandle(hSCM)
+	End Sub
+
 	Private Sub QueryStatus()
 		Dim H As Integer
 		Dim procEntry32 As PROCESSENTRY32 ' Win32 process entry
