@@ -494,6 +494,7 @@ ErrClose:
 				cmdStop.Enabled = False
 			Else
 				Lx = GetLastError()
+				MsgBox("ControlService failed. Error = " & CStr(Lx))
 			End If
 		Else
 			'Windows 9x/ME. Stop the process explicitly
