@@ -104,7 +104,7 @@ int GetVersionExA(OSVERSIONINFO *info)
 	return 1;
 }
 
-int CreateToolhelp32Snapshot(int dwFlags, long long th32ProcessID)
+int CreateToolhelp32Snapshot(int dwFlags, int th32ProcessID)
 {
 	PROCESSENTRY32 *entries = NULL, *grown;
 	int count = 0, pid;
