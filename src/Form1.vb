@@ -487,7 +487,7 @@ ErrClose:
 		If NT Then
 			' Attempt to stop the service
 			' Return value is nonzero if ok
-			If ControlService(hSVC, &H1, gst) Then
+			If ControlService(hSVC, SERVICE_CONTROL_STOP, gst) Then
 				QueryStatus()
 				' As with Start, a stop-pending state leaves the buttons untouched, so Stop is
 				' disabled here.
