@@ -244,7 +244,6 @@ Public Class Form1
 	''' </summary>
 	Private Function Field(ByVal Str As String, ByVal Delim As String, _
 	ByVal Occurrence As Integer, ByVal Count As Integer) As String
-		Dim StartIndex As Integer
 		Dim EndIndex As Integer
 		Dim StartPos As Integer
 		Dim Pos As Integer
@@ -256,8 +255,6 @@ Public Class Form1
 		While Occurrence > 1
 			Pos = InStr(StartPos1, Str, Delim)
 			If Pos = 0 Then
-				StartIndex = Len(Str) + 1
-				EndIndex = StartIndex
 				Return ""
 			End If
 			StartPos1 = Pos + 1 : Occurrence -= 1
@@ -271,11 +268,8 @@ Public Class Form1
 		End While
 
 		If (EndPos = 0) Then
-			StartIndex = StartPos1 - 1
-			EndIndex = Len(Str) + 1
 			Return (Mid(Str, StartPos1))
 		Else
-			StartIndex = StartPos1 - 1
 			EndIndex = StartPos - 1
 			Return (Mid(Str, StartPos1, EndIndex - StartPos1))
 		End If
