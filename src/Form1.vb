@@ -188,14 +188,14 @@ Public Class Form1
 			hSCM = OpenSCManager(Nothing, Nothing, SC_MANAGER_ALL_ACCESS)
 			If hSCM = 0 Then
 				MsgBox("Cannot open Service Control Manager. Error = " _
-				& CStr(Err().LastDllError))
+				& CStr(Err.LastDllError))
 				CloseOnLoad = True
 				Exit Sub
 			End If
 			hSVC = OpenService(hSCM, "QMSvc", SERVICE_ALL_ACCESS)
 			If hSVC = 0 Then
 				MsgBox("OpenService failed. Error = " & _
-				CStr(Err().LastDllError))
+				CStr(Err.LastDllError))
 				CloseOnLoad = True
 				Exit Sub
 			End If
