@@ -370,12 +370,12 @@ ErrClose:
 	End Sub
 
 	Private Sub QueryStatus()
-		Dim H As Integer
+		Dim hSnapshot As Integer
 		Dim procEntry32 As PROCESSENTRY32 ' Win32 process entry
 		Dim Name As String
 		Dim St As SERVICE_STATUS
 		Dim Status As Integer
-		Dim flg As Boolean
+		Dim Found As Boolean
 
 		' Status refers to the running state of QM<x>, and does not
 		' imply that the QM<x> system has logged in and is answering
@@ -426,11 +426,11 @@ ErrClose:
 			' Windows 9x/ME
 			' Search process list for qmsrvr.exe
 			lblState.Text = "QMSrvr is stopped"
-			flg = False
+			Found = False
 			' The size must be set before Process32First, which checks it.
 			procEntry32.dwSize = Len(procEntry32)
-			H = CreateToolhelp32Snapshot(TH32CS_SNAPPROCESS, 0)
-			Status = Process32First(H, procEntry32)
+			hSnapshot = CreateToolhelp32Snapshot(TH32CS_SNAPPROCESS, 0)
+			Status = Process32First(hSnapshot, procEntry32)
 			If Status Then
 				Do
 					Name = procEntry32.szExeFile
@@ -440,17 +440,17 @@ ErrClose:
 					If UCase(Name) = "QMSRVR.EXE" Then
 						' Found it
 						QMSrvrProcessId = procEntry32.th32ProcessID
-						flg = True
+						Found = True
 						lblState.Text = "QMSrvr is running"
 						cmdStart.Enabled = False
 						cmdStop.Enabled = True
 						Exit Do
 					End If
-					Status = Process32Next(H, procEntry32)
+					Status = Process32Next(hSnapshot, procEntry32)
 				Loop While Status
 			End If
-			CloseHandle(H)
-			If Not flg Then
+			CloseHandle(hSnapshot)
+			If Not Found Then
 				lblState.Text = "QMSrvr is stopped"
 				cmdStart.Enabled = True
 				cmdStop.Enabled = False
@@ -476,19 +476,19 @@ ErrClose:
 	Private Sub cmdStop_Click(ByVal sender As System.Object, _
 	ByVal e As System.EventArgs) Handles cmdStop.Click
 		Dim hProcess As Integer
-		Dim Lx As Integer, gst As SERVICE_STATUS
+		Dim LastError As Integer, St As SERVICE_STATUS
 
 		If NT Then
 			' Attempt to stop the service
 			' Return value is nonzero if ok
-			If ControlService(hSVC, SERVICE_CONTROL_STOP, gst) Then
+			If ControlService(hSVC, SERVICE_CONTROL_STOP, St) Then
 				QueryStatus()
 				' As with Start, a stop-pending state leaves the buttons untouched, so Stop is
 				' disabled here.
 				cmdStop.Enabled = False
 			Else
-				Lx = GetLastError()
-				MsgBox("ControlService failed. Error = " & CStr(Lx))
+				LastError = GetLastError()
+				MsgBox("ControlService failed. Error = " & CStr(LastError))
 			End If
 		Else
 			'Windows 9x/ME. Stop the process explicitly
