@@ -278,7 +278,6 @@ Public Class Form1
 	Private Function ReadConfig() As Boolean
 		' System configuration data
 		Dim F As Integer
-		Dim S As String
 		Dim Str As String
 		Dim LHS As String
 		Dim RHS As String
