@@ -32,7 +32,7 @@ static struct handle {
 
 static __thread int last_error;
 
-/* Mono reads errno as Err().LastDllError after each call; GetLastError reads the same code. */
+/* Mono reads errno as Err.LastDllError after each call; GetLastError reads the same code. */
 int SetLastError(int code)
 {
 	last_error = code;
